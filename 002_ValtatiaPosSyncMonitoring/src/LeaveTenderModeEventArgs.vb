@@ -1,0 +1,62 @@
+Option Strict On
+Option Explicit On
+
+'
+' Summary:
+'       Class for holding our event specific data
+'
+Public Class LeaveTenderModeEventArgs
+    Inherits EventArgs
+
+#Region " Private Member Declarations "
+    Private _ClientID As Guid
+    ''' <summary>
+    ''' As with entering tender mode, SaleID is a plain Long and is always present.
+    ''' </summary>
+    Private _SaleID As Long
+#End Region
+
+#Region " Public Properties "
+    '
+    ' Summary:
+    '   ClientID that left tender mode
+    '
+    Public ReadOnly Property ClientID() As Guid
+        Get
+            Return Me._ClientID
+        End Get
+    End Property
+
+    '
+    ' Summary:
+    '    SaleID of the sale being tendered
+    '
+    Public ReadOnly Property SaleID() As Long
+        Get
+            Return Me._SaleID
+        End Get
+    End Property
+#End Region
+
+#Region " Constructor "
+
+    '
+    ' Summary:
+    '       Constructor for initializing the EventArgs with specific data
+    '
+    ' Parameters
+    '   gClientID:
+    '       Guid for the client that the event is associated with
+    '   lngSaleID:
+    '       SaleID of the sale being tendered
+    '
+    Friend Sub New(ByVal gClientID As Guid, ByVal lngSaleID As Long)
+        ' The constructor is Friend, so only this assembly creates these arguments, and the values
+        ' are fixed once set.
+        Me._ClientID = gClientID
+        Me._SaleID = lngSaleID
+    End Sub
+
+#End Region
+
+End Class

@@ -1,0 +1,22 @@
+Public Enum PacketTypeEnum
+    ClientOnline
+    ClientOffline
+    ClientTimeout
+
+    OperatorChanged
+
+    SaleCreated
+    SaleLoaded
+    SaleCancelled
+    SaleUnloaded
+    SaleUpdated
+    SaleCompleted
+    EnterTenderMode
+    LeaveTenderMode
+
+    OperatorUpdated
+
+    Log
+
+    FullStatusUpdate
+End Enum
