@@ -105,7 +105,7 @@ Public Class SyncServer
 
 			ciClient = GetClient(e.PosDevice.ClientID)
 			If (ciClient IsNot Nothing) Then
-				Log.LogInfo("Terminal """ & ciClient.ClientName & """ created sale " & ciClient.SaleID & ".")
+				Log.LogInfo("Terminal """ & ciClient.ClientName & """ created sale " & e.SaleID & ".")
 
 				' Save state
 				ciClient.SaleID = e.SaleID

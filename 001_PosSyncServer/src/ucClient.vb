@@ -401,7 +401,7 @@ Public Class ucClient
             ' CObj gives both branches of If() the type Object, so a number or "-" can be
             ' returned. Fields that are Nothing show as "-".
             lvi = New ListViewItem(New String() {CStr(operatorstatus.OperatorCode),
-                                   If(operatorstatus.Terminal IsNot Nothing, operatorstatus.Terminal, "-"),
+                                   If(operatorstatus.TerminalName IsNot Nothing, operatorstatus.TerminalName, "-"),
                                    CStr(If(operatorstatus.SaleID.HasValue, CObj(operatorstatus.SaleID.Value), "-")),
                                    If(operatorstatus.Total.HasValue, operatorstatus.Total.Value.ToString("C2"), "-"),
                                    CStr(If(operatorstatus.InTender.HasValue, CObj(operatorstatus.InTender.Value), "-"))})

@@ -215,6 +215,89 @@ Friend Class Packet
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Writes this message as Parse reads it: the type byte, then the same fields in the same
+    ''' order, with the same presence flags.
+    ''' </summary>
+    Public Function Compile() As Byte()
+        Using msStream As New MemoryStream()
+            Dim nsBinary As New NetworkStreamBinary(msStream)
+
+            nsBinary.WriteByte(CByte(PacketType))
+
+            Select Case PacketType
+                Case PacketTypeEnum.ClientOnline
+                    nsBinary.WriteGuid(ClientID)
+                    nsBinary.WriteString(TerminalName)
+                    nsBinary.WriteVersion(TerminalVersion)
+
+                Case PacketTypeEnum.ClientOffline, PacketTypeEnum.ClientTimeout
+                    nsBinary.WriteGuid(ClientID)
+
+                Case PacketTypeEnum.OperatorChanged
+                    nsBinary.WriteGuid(ClientID)
+                    nsBinary.WriteBoolean(OperatorCode.HasValue)
+                    If OperatorCode.HasValue Then nsBinary.WriteInteger(OperatorCode.Value)
+
+                Case PacketTypeEnum.SaleCreated, PacketTypeEnum.SaleLoaded, PacketTypeEnum.SaleCancelled, PacketTypeEnum.SaleUnloaded, PacketTypeEnum.SaleCompleted, PacketTypeEnum.EnterTenderMode, PacketTypeEnum.LeaveTenderMode
+                    nsBinary.WriteGuid(ClientID)
+                    nsBinary.WriteLong(SaleID.Value)
+
+                Case PacketTypeEnum.SaleUpdated
+                    nsBinary.WriteGuid(ClientID)
+                    nsBinary.WriteLong(SaleID.Value)
+                    nsBinary.WriteDecimal(Total.Value)
+
+                Case PacketTypeEnum.OperatorUpdated
+                    nsBinary.WriteInteger(OperatorCode.Value)
+                    nsBinary.WriteByte(GetFlags(TerminalName IsNot Nothing, SaleID, Total, InTender))
+                    If TerminalName IsNot Nothing Then nsBinary.WriteString(TerminalName)
+                    WriteOptionalValues(nsBinary, SaleID, Total, InTender)
+
+                Case PacketTypeEnum.Log
+                    nsBinary.WriteByte(CByte(LogLevel))
+                    nsBinary.WriteString(LogText)
+
+                Case PacketTypeEnum.FullStatusUpdate
+                    nsBinary.WriteInteger(TerminalStatuses.Count)
+                    For Each tsTerminalStatus As TerminalStatus In TerminalStatuses
+                        ' The operator code takes bit 1 here, where OperatorUpdated has the name.
+                        nsBinary.WriteByte(GetFlags(tsTerminalStatus.OperatorCode.HasValue, tsTerminalStatus.SaleID, tsTerminalStatus.Total, tsTerminalStatus.InTender))
+                        nsBinary.WriteGuid(tsTerminalStatus.ClientID)
+                        nsBinary.WriteString(tsTerminalStatus.TerminalName)
+                        nsBinary.WriteVersion(tsTerminalStatus.TerminalVersion)
+                        If tsTerminalStatus.OperatorCode.HasValue Then nsBinary.WriteInteger(tsTerminalStatus.OperatorCode.Value)
+                        WriteOptionalValues(nsBinary, tsTerminalStatus.SaleID, tsTerminalStatus.Total, tsTerminalStatus.InTender)
+                    Next
+
+                    nsBinary.WriteInteger(OperatorStatuses.Count)
+                    For Each osOperatorStatus As OperatorStatus In OperatorStatuses
+                        nsBinary.WriteByte(GetFlags(osOperatorStatus.TerminalName IsNot Nothing, osOperatorStatus.SaleID, osOperatorStatus.Total, osOperatorStatus.InTender))
+                        nsBinary.WriteInteger(osOperatorStatus.OperatorCode)
+                        If osOperatorStatus.TerminalName IsNot Nothing Then nsBinary.WriteString(osOperatorStatus.TerminalName)
+                        WriteOptionalValues(nsBinary, osOperatorStatus.SaleID, osOperatorStatus.Total, osOperatorStatus.InTender)
+                    Next
+
+            End Select
+
+            Return msStream.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Bit 1 is the name (the operator code in a terminal entry), 2 the sale ID, 4 the total and 8
+    ''' the tender flag.
+    ''' </summary>
+    Private Shared Function GetFlags(blnFirst As Boolean, lngSaleID As Long?, decTotal As Decimal?, blnInTender As Boolean?) As Byte
+        Return CByte(If(blnFirst, 1, 0) Or If(lngSaleID.HasValue, 2, 0) Or If(decTotal.HasValue, 4, 0) Or If(blnInTender.HasValue, 8, 0))
+    End Function
+
+    Private Shared Sub WriteOptionalValues(nsBinary As NetworkStreamBinary, lngSaleID As Long?, decTotal As Decimal?, blnInTender As Boolean?)
+        If lngSaleID.HasValue Then nsBinary.WriteLong(lngSaleID.Value)
+        If decTotal.HasValue Then nsBinary.WriteDecimal(decTotal.Value)
+        If blnInTender.HasValue Then nsBinary.WriteBoolean(blnInTender.Value)
+    End Sub
+
 #End Region
 
 End Class
