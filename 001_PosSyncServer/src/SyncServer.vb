@@ -1084,8 +1084,8 @@ Public Class SyncServer
 
 
 	''' <summary>
-	''' Only the sync server is disposed here. The flag is set on every call, so repeated calls do
-	''' nothing.
+	''' The sync and monitor servers are disposed here. The flag is set on every call, so repeated
+	''' calls do nothing.
 	''' </summary>
 	Protected Overridable Sub Dispose(ByVal disposing As Boolean)
 		' Check for already disposed
@@ -1095,6 +1095,7 @@ Public Class SyncServer
 					m_pssServer.Dispose()
 					m_pssServer = Nothing
 				End If
+				m_psmsMonitor.Dispose()
 			End If
 		End If
 

@@ -6,8 +6,8 @@ Public Class TerminalExample
 
 	Public Sub New()
 		Text = "POS Sync test terminals"
-		ClientSize = New Drawing.Size(900, 400)
-		Dim flpTills As New FlowLayoutPanel With {.Dock = DockStyle.Fill}
+		ClientSize = New Drawing.Size(1100, 420)
+		Dim flpTills As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False, .AutoScroll = True}
 		For Each strName As String In {"Till 1", "Till 2"}
 			flpTills.Controls.Add(New PosSyncServer.ucClient With {.ClientName = strName, .ClientVersion = New Version(1, 0, 0, 0)})
 		Next

@@ -249,6 +249,9 @@ Friend Class PosConnection
 			Monitor.PulseAll(m_dctPending)
 		End SyncLock
 		Close()
-		If Closed IsNot Nothing Then Closed()
+		Try
+			If Closed IsNot Nothing Then Closed()
+		Catch
+		End Try
 	End Sub
 End Class
