@@ -1,7 +1,8 @@
 Imports System.Diagnostics
 
 ''' <summary>
-''' The program's starts: the usage, the service daemon, the settings file and the debug console.
+''' The program's starts: the usage, the service daemon, the settings file, the config window and
+''' the debug console.
 ''' </summary>
 Public Class ServiceTests
 
@@ -80,6 +81,21 @@ Public Class ServiceTests
 		Finally
 			If strSaved IsNot Nothing Then IO.File.WriteAllText(SettingsStore.SettingsFile, strSaved)
 		End Try
+	End Sub
+
+	<Fact>
+	Public Sub ConfigWindow_ShowsTheConfigLoadedFromTheDatabase()
+		Using tdDatabase As New TestDatabase()
+			tdDatabase.Query("INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES (@p0, @p1)", "POSSyncPort", "31001")
+			Using frmConfiguration As New frmConfig()
+				frmConfiguration.Show()
+				Assert.Same(Config.Instance, frmConfiguration.pgConfig.SelectedObject)
+				Assert.Equal(31001, Config.Instance.SyncPort)
+				Assert.True(frmConfiguration.pgConfig.Enabled)
+				Assert.Equal(tdDatabase.ConnectionString, frmConfiguration.txtConnectionString.Text)
+				frmConfiguration.Close()
+			End Using
+		End Using
 	End Sub
 
 	<Fact>
