@@ -19,6 +19,10 @@ Public Class PosSyncServiceDaemon
 	''' </summary>
 	Private m_blnStartAttemptInProgress As Boolean = False
 	''' <summary>
+	''' Whether the service has been stopped
+	''' </summary>
+	Private m_blnStopped As Boolean = False
+	''' <summary>
 	''' Startup timer
 	''' </summary>
 	Private WithEvents m_tStartupTimer As System.Timers.Timer
@@ -50,16 +54,17 @@ Public Class PosSyncServiceDaemon
 	Public Sub StopService()
 		Log.LogInfo("Stopping service")
 		SyncLock m_objSyncRoot
+			m_blnStopped = True
 			If m_tStartupTimer IsNot Nothing Then
 				m_tStartupTimer.Stop()
 				m_tStartupTimer.Dispose()
 				m_tStartupTimer = Nothing
 			End If
+			If m_ssServer IsNot Nothing Then
+				m_ssServer.Dispose()
+				m_ssServer = Nothing
+			End If
 		End SyncLock
-		If m_ssServer IsNot Nothing Then
-			m_ssServer.Dispose()
-			m_ssServer = Nothing
-		End If
 
 	End Sub
 
@@ -87,6 +92,11 @@ Public Class PosSyncServiceDaemon
 						m_tStartupTimer.Stop()
 						m_tStartupTimer.Dispose()
 						m_tStartupTimer = Nothing
+					End If
+					' A stop that came while this attempt ran found no server yet: release it here.
+					If m_blnStopped AndAlso m_ssServer IsNot Nothing Then
+						m_ssServer.Dispose()
+						m_ssServer = Nothing
 					End If
 				End SyncLock
 			End If

@@ -140,6 +140,7 @@ Public Class SyncServer
 				' Save state
 				ciClient.SaleID = Nothing
 				ciClient.Total = Nothing
+				ciClient.InTender = False
 
 				' Notify monitor
 				m_psmsMonitor.OnSaleCompleted(e.PosDevice.ClientID, e.SaleID)
@@ -677,10 +678,9 @@ Public Class SyncServer
 				' Notify monitor
 				If e.SaleID IsNot Nothing Then
 					If e.Total IsNot Nothing Then
-						' Reached only when SaleID and Total are both set. e.InTender.Value then
-						' needs a value, because .Value on an empty Nullable throws
-						' InvalidOperationException.
-						m_psmsMonitor.OnSaleUpdated(e.PosDevice.ClientID, e.SaleID.Value, e.Total.Value, e.InTender.Value)
+						' Reached only when SaleID and Total are both set. A missing tender flag
+						' counts as not tendering, as it does for the client above.
+						m_psmsMonitor.OnSaleUpdated(e.PosDevice.ClientID, e.SaleID.Value, e.Total.Value, e.InTender.GetValueOrDefault())
 					End If
 				End If
 
@@ -718,7 +718,7 @@ Public Class SyncServer
 		e.OperatorStatuses = dicOperators.Values.ToList()
 
 		' Log
-		Log.LogInfo("Terminal """ & ciClient.ClientName & """ obtained operator status list.")
+		Log.LogInfo("Terminal """ & If(ciClient IsNot Nothing, ciClient.ClientName, e.PosDevice.ClientID.ToString()) & """ obtained operator status list.")
 	End Sub
 
 

@@ -57,9 +57,9 @@ Public Class frmStartStopService
     End Sub
 
     Private Sub bwServiceOperation_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles bwServiceOperation.RunWorkerCompleted
-        ' At 100 the timer has already reported a timeout and closed the form, so a late result is
-        ' ignored.
-        If m_intProgress < 100 Then
+        ' The timer is switched off once it reports a timeout (or the form closes), so a late result
+        ' is ignored.
+        If timProgressTimer.Enabled Then
             timProgressTimer.Enabled = False
             If e.Error IsNot Nothing Then
                 timProgressTimer.Enabled = False

@@ -186,7 +186,7 @@ Public Class SettingsStore
 
 		If ofCurrent.Exists Then
 			Dim ssReturn As SettingsStore
-			Using ofsStream As IO.FileStream = New IO.FileStream(ofCurrent.FullName, IO.FileMode.Open)
+			Using ofsStream As IO.FileStream = New IO.FileStream(ofCurrent.FullName, IO.FileMode.Open, IO.FileAccess.Read)
 				Dim xsSerializer As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(SettingsStore))
 				ssReturn = CType(xsSerializer.Deserialize(ofsStream), SettingsStore)
 				ofsStream.Close()

@@ -279,14 +279,23 @@ Public Class ucClient
     End Sub
 
     Private Sub butOperatorsRefresh_Click(sender As Object, e As EventArgs) Handles butOperatorsRefresh.Click
-        Dim lstOperators As List(Of OperatorStatus) = Me.m_pscClient.RequestOperatorStatuses()
+        Try
+            Dim lstOperators As List(Of OperatorStatus) = Me.m_pscClient.RequestOperatorStatuses()
 
-        Me.PopulateOperators(lstOperators)
+            Me.PopulateOperators(lstOperators)
+
+        Catch ex As Exception
+            MsgBox(ex.GetType.Name & ": " & ex.Message, MsgBoxStyle.Critical, "Error")
+        End Try
 
     End Sub
 
     Private Sub butKill_Click(sender As Object, e As EventArgs) Handles butKill.Click
-        Me.m_pscClient.Debug_KillConnection()
+        Try
+            Me.m_pscClient.Debug_KillConnection()
+        Catch ex As Exception
+            MsgBox(ex.GetType.Name & ": " & ex.Message, MsgBoxStyle.Critical, "Error")
+        End Try
     End Sub
 
 #End Region
@@ -296,11 +305,11 @@ Public Class ucClient
     Private Sub m_pscClient_ServerRequestLogOutOperator(sender As Object, e As ServerRequestLogOutOperatorEventArgs) Handles m_pscClient.ServerRequestLogOutOperator
         ' A log-out request is refused only when it names this till's operator while the till is
         ' tendering. Setting RequestDenied is the only way the refusal reaches the server. Leaving
-        ' it False lets the request go ahead.
+        ' it False lets the request go ahead; only this till's own operator is logged out here.
         If Me.m_intOperatorCode.HasValue AndAlso e.OperatorCode = Me.m_intOperatorCode.Value AndAlso Me.m_blnInTender Then
             e.RequestDenied = True
 
-        Else
+        ElseIf Me.m_intOperatorCode.HasValue AndAlso e.OperatorCode = Me.m_intOperatorCode.Value Then
             Me.LogOutOperator()
 
         End If
@@ -308,11 +317,11 @@ Public Class ucClient
 
     Private Sub m_pscClient_ServerRequestUnloadSale(sender As Object, e As ServerRequestUnloadSaleEventArgs) Handles m_pscClient.ServerRequestUnloadSale
         ' A sale is kept only when the server names the sale loaded here and the till is
-        ' tendering.
+        ' tendering. A request for any other sale leaves this till's sale alone.
         If Me.m_lngSaleID.HasValue AndAlso e.SaleID = Me.m_lngSaleID.Value AndAlso Me.m_blnInTender Then
             e.RequestDenied = True
 
-        Else
+        ElseIf Me.m_lngSaleID.HasValue AndAlso e.SaleID = Me.m_lngSaleID.Value Then
             Me.UnloadSale()
 
         End If

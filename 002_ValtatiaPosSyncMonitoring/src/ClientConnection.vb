@@ -75,7 +75,10 @@ Friend Class ClientConnection
             Dim abytData(0 To 3 + abytPacket.Length) As Byte
             Array.Copy(BitConverter.GetBytes(abytPacket.Length), 0, abytData, 0, 4)
             Array.Copy(abytPacket, 0, abytData, 4, abytPacket.Length)
-            m_nsStream.Write(abytData, 0, abytData.Length)
+            ' Broadcasts run on separate pool threads: one frame is written whole before the next.
+            SyncLock m_objSyncRoot
+                m_nsStream.Write(abytData, 0, abytData.Length)
+            End SyncLock
         Catch ex As Exception
             Try
                 m_nsStream.Close()
@@ -94,7 +97,9 @@ Friend Class ClientConnection
 
     Private Sub ReceiveCallback(ar As IAsyncResult)
         Try
-            m_nsStream.EndRead(ar)
+            ' A read of zero bytes means the client has closed its side.
+            If m_nsStream.EndRead(ar) = 0 Then Throw New IO.EndOfStreamException()
+            m_nsStream.BeginRead(m_abytReceiveBuffer, 0, m_abytReceiveBuffer.Length, New AsyncCallback(AddressOf ReceiveCallback), Nothing)
         Catch ex As Exception
             Try
                 m_nsStream.Close()

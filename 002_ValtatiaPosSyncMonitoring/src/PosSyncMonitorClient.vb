@@ -27,6 +27,7 @@ Public Class PosSyncMonitorClient
 	Public Event LeaveTenderMode(ByVal sender As Object, ByVal e As LeaveTenderModeEventArgs)
 	Public Event OperatorUpdated(ByVal sender As Object, ByVal e As OperatorUpdatedEventArgs)
 	Public Event FullStatusUpdate(ByVal sender As Object, ByVal e As FullStatusUpdateEventArgs)
+	Public Event ConnectionLost(ByVal sender As Object, ByVal e As System.IO.ErrorEventArgs)
 #End Region
 
 	Public Sub New(ByVal strHost As String, ByVal intPort As Integer)
@@ -47,6 +48,7 @@ Public Class PosSyncMonitorClient
 					m_nsStream.Close()
 					m_nsStream.Dispose()
 				End If
+				If (Not (m_tcClient) Is Nothing) Then m_tcClient.Close()
 			Catch
 			End Try
 
@@ -124,6 +126,9 @@ Public Class PosSyncMonitorClient
 
 			m_nsStream = Nothing
 			m_tcClient = Nothing
+
+			' Reading has stopped for good: the server closed the connection or sent invalid data.
+			RaiseEvent ConnectionLost(Me, New System.IO.ErrorEventArgs(ex))
 		End Try
 	End Sub
 

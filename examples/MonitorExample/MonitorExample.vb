@@ -27,6 +27,8 @@ Public Class MonitorExample
 	''' </summary>
 	Public Sub PrintEvent(ByVal sender As Object, ByVal e As EventArgs)
 		Console.WriteLine(DateTime.Now.ToString("HH:mm:ss") & " " & e.GetType().Name.Replace("EventArgs", "") & ": " & Describe(e))
+		' ConnectionLost carries the reason the client stopped reading.
+		If TypeOf e Is IO.ErrorEventArgs Then Console.WriteLine("    Connection lost: " & CType(e, IO.ErrorEventArgs).GetException().Message)
 		For Each piList As PropertyInfo In e.GetType().GetProperties().Where(Function(pi) GetType(IList).IsAssignableFrom(pi.PropertyType))
 			For Each objItem As Object In CType(piList.GetValue(e), IList)
 				Console.WriteLine("    " & objItem.GetType().Name & ": " & Describe(objItem))

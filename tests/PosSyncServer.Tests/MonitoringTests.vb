@@ -15,6 +15,7 @@ Public Class MonitoringTests
 		Dim intPort As Integer = TestDatabase.FreePort()
 		Dim gTill As Guid = Guid.NewGuid()
 		Dim mreClientReady As New ManualResetEvent(False)
+		Dim exLost As Exception = Nothing
 		Using psmsServer As New PosSyncMonitorServer(intPort)
 			' The server's own log lines would come back through the client's Log in this process.
 			Log.RemoveListener(psmsServer)
@@ -28,6 +29,7 @@ Public Class MonitoringTests
 			Dim psmcClient As New PosSyncMonitorClient("127.0.0.1", intPort)
 			AddHandler psmcClient.FullStatusUpdate, Sub(sender, e) fsueStatus = e
 			AddHandler psmcClient.OperatorUpdated, Sub(sender, e) cqUpdates.Enqueue(e)
+			AddHandler psmcClient.ConnectionLost, Sub(sender, e) exLost = e.GetException()
 			Log.AddListener(Me)
 			Try
 				mreClientReady.Set()
@@ -55,6 +57,46 @@ Public Class MonitoringTests
 			Finally
 				Log.RemoveListener(Me)
 			End Try
+		End Using
+		TestDatabase.WaitFor(Function() exLost IsNot Nothing)
+	End Sub
+
+	''' <summary>
+	''' Log lines broadcast together, while the client is slow to read, each arrive as one whole
+	''' frame.
+	''' </summary>
+	<Fact>
+	Public Sub MonitorServer_WritesEachPacketWholeWhenSentTogether()
+		Dim intPort As Integer = TestDatabase.FreePort()
+		Using psmsServer As New PosSyncMonitorServer(intPort), tcMonitor As New Net.Sockets.TcpClient() With {.ReceiveBufferSize = 4096}
+			Log.RemoveListener(psmsServer)
+			tcMonitor.Connect("127.0.0.1", intPort)
+			tcMonitor.GetStream().ReadTimeout = 10000
+			Dim brReader As New IO.BinaryReader(tcMonitor.GetStream())
+			Dim fnReadPacket As Func(Of Packet) = Function()
+													   Dim intLength As Integer = brReader.ReadInt32()
+													   Assert.InRange(intLength, 1, 70000)
+													   Return Packet.Parse(brReader.ReadBytes(intLength))
+												   End Function
+			Assert.Equal(PacketTypeEnum.FullStatusUpdate, fnReadPacket().PacketType)
+			Do
+				psmsServer.WriteLog(New LogEntry(LogLevel.Info, "ready"))
+				Thread.Sleep(100)
+			Loop Until tcMonitor.Available > 0
+
+			Dim strLine As String = New String("x"c, 60000)
+			For intLine As Integer = 1 To 40
+				psmsServer.WriteLog(New LogEntry(LogLevel.Info, strLine))
+			Next
+			Thread.Sleep(500)
+			Dim intLines As Integer = 0
+			Do While intLines < 40
+				Dim pPacket As Packet = fnReadPacket()
+				If pPacket.LogText <> "ready" Then
+					Assert.Equal(strLine, pPacket.LogText)
+					intLines += 1
+				End If
+			Loop
 		End Using
 	End Sub
 

@@ -75,6 +75,14 @@ Public Class ServiceTests
 			ssSettings.SaveSettings()
 			Assert.Equal("Data Source=127.0.0.1,1433", SettingsStore.LoadSettings().ConnectionString)
 
+			' A file this account may only read is still loaded, not reset.
+			Process.Start("chattr", "+i """ & SettingsStore.SettingsFile & """").WaitForExit()
+			Try
+				Assert.Equal("Data Source=127.0.0.1,1433", SettingsStore.LoadSettings().ConnectionString)
+			Finally
+				Process.Start("chattr", "-i """ & SettingsStore.SettingsFile & """").WaitForExit()
+			End Try
+
 			IO.File.WriteAllText(SettingsStore.SettingsFile, "not xml")
 			Assert.Equal("", SettingsStore.LoadSettings().ConnectionString)
 			Assert.Equal("", SettingsStore.LoadSettings().ConnectionString)

@@ -110,10 +110,17 @@ Public Class SyncServerTests
 
 		m_ssServer.Dispose()
 		m_ssServer = New SyncServer()
-		Dim osReloaded As OperatorStatus = OperatorState(Terminal("Till 3"), 7)
+		Dim pscTill3 As PosSyncClient = Terminal("Till 3")
+		Dim osReloaded As OperatorStatus = OperatorState(pscTill3, 7)
 		Assert.Equal("Till 1", osReloaded.TerminalName)
 		Assert.Equal(200L, osReloaded.SaleID)
 		Assert.Equal(12.5D, osReloaded.Total)
+
+		' A terminal that sends no tender flag is taken as not tendering.
+		pscTill3.RequestOperatorLogOn(7)
+		pscTill3.NotifyOperatorUpdated(7, "Till 3", 200, 15D, Nothing)
+		Assert.Equal(15D, OperatorState(pscTill3, 7).Total)
+		Assert.False(OperatorState(pscTill3, 7).InTender)
 	End Sub
 
 	<Fact>
@@ -171,8 +178,10 @@ Public Class SyncServerTests
 		pscTill1.NotifySaleCreated(500)
 		Assert.Equal(500L, OperatorState(pscTill1, 7).SaleID)
 		Assert.Equal(0D, OperatorState(pscTill1, 7).Total)
+		pscTill1.NotifySaleInTender(500, True)
 		pscTill1.NotifySaleCompleted(500)
 		Assert.Null(OperatorState(pscTill1, 7).SaleID)
+		Assert.False(OperatorState(pscTill1, 7).InTender)
 
 		pscTill1.NotifySaleCreated(501)
 		pscTill1.NotifySaleUnloaded(501)
