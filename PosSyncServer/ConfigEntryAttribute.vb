@@ -4,7 +4,7 @@
 Public Class ConfigEntryAttribute
 	Inherits Attribute
 	''' <summary>
-	''' Initialises the config entry attribute with a given config spin name
+	''' Initialises the config entry attribute with a given config key name
 	''' </summary>
 	Public Sub New(ByVal strConfigName As String)
 		' This name must equal the stored fldConfigKey exactly, because Config matches keys
@@ -12,7 +12,7 @@ Public Class ConfigEntryAttribute
 		_ConfigName = strConfigName
 	End Sub
 	''' <summary>
-	''' Gets the config spin name to use for the config setting value.
+	''' Gets the config key name to use for the config setting value.
 	''' </summary>
 	Public ReadOnly Property ConfigName() As String
 		Get

@@ -100,7 +100,7 @@ Public Class DataStoreOperator
 						strQuery = "DELETE FROM [PosSyncOperatorState] WHERE [ID] = @ID"
 						Using scDeleteCommand As New SqlCommand(strQuery, scConnection, stTransaction)
 							scDeleteCommand.Parameters.Add("@ID", SqlDbType.Int)
-							Dim dblID As Integer?
+							Dim intID As Integer?
 							' Rows are paired with list items by position, in the order the
 							' SELECT returned the IDs, not by operator. Three rows and five
 							' operators give three updates and two inserts. Five rows and two
@@ -114,13 +114,13 @@ Public Class DataStoreOperator
 									oinf = Nothing
 								End If
 								If I < lstOperatorIDs.Count Then
-									dblID = lstOperatorIDs(I)
+									intID = lstOperatorIDs(I)
 								Else
-									dblID = Nothing
+									intID = Nothing
 								End If
 
 								If oinf IsNot Nothing Then
-									If dblID IsNot Nothing Then
+									If intID IsNot Nothing Then
 										' Update
 										scUpdateCommand.Parameters("@OperatorCode").Value = oinf.OperatorCode
 										' If() turns a Nothing value into SQL NULL.
@@ -129,7 +129,7 @@ Public Class DataStoreOperator
 										scUpdateCommand.Parameters("@Total").Value = If(oinf.Total, DBNull.Value)
 										' InTender is never written as NULL.
 										scUpdateCommand.Parameters("@InTender").Value = oinf.InTender
-										scUpdateCommand.Parameters("@ID").Value = dblID
+										scUpdateCommand.Parameters("@ID").Value = intID
 										scUpdateCommand.ExecuteNonQuery()
 									Else
 										' Add
@@ -141,9 +141,9 @@ Public Class DataStoreOperator
 										scAddCommand.ExecuteNonQuery()
 									End If
 								Else
-									If dblID IsNot Nothing Then
+									If intID IsNot Nothing Then
 										' Delete
-										scDeleteCommand.Parameters("@ID").Value = dblID
+										scDeleteCommand.Parameters("@ID").Value = intID
 										scDeleteCommand.ExecuteNonQuery()
 									End If
 								End If

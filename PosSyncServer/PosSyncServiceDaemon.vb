@@ -71,7 +71,7 @@ Public Class PosSyncServiceDaemon
 	''' <summary>
 	''' Handles the attempt to start
 	''' </summary>
-	Private Sub m_tPeriodicTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles m_tStartupTimer.Elapsed
+	Private Sub m_tStartupTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles m_tStartupTimer.Elapsed
 		' Ensure only one thread is allowed to try to start at a time
 		SyncLock m_objSyncRoot
 			' Elapsed runs on pool threads, and one attempt (5 s probe plus upgrade) can

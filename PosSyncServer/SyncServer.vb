@@ -189,7 +189,7 @@ Public Class SyncServer
 	Private Sub m_pssServer_PosNotifySaleInTender(ByVal sender As Object, ByVal e As PosNotifySaleInTenderEventArgs) Handles m_pssServer.PosNotifySaleInTender
 		' Filled under the lock and read after the lock is released. The ClientInformation objects
 		' it holds may be removed from m_lstClients in the meantime.
-		Dim lstClientMisc As New List(Of ClientInformation)
+		Dim lstOtherClients As New List(Of ClientInformation)
 
 		' Find client
 		Dim ciClient As ClientInformation
@@ -226,7 +226,7 @@ Public Class SyncServer
 				If (lstClientsWithSale.Count > 0) Then
 					For Each ciClientWithSale As ClientInformation In lstClientsWithSale
 						' Any other terminal already tendering this sale blocks the request. When
-						' Exit For leaves lstClientMisc only partly filled, it is never used,
+						' Exit For leaves lstOtherClients only partly filled, it is never used,
 						' because blnRequestGranted is then False.
 						If ciClientWithSale.InTender Then
 							' Another client is tendering - cannot takeover - deny request
@@ -235,7 +235,7 @@ Public Class SyncServer
 							Exit For
 						End If
 
-						lstClientMisc.Add(ciClientWithSale)
+						lstOtherClients.Add(ciClientWithSale)
 					Next
 				End If
 			End SyncLock
@@ -245,7 +245,7 @@ Public Class SyncServer
 				' Step 2: attempt to relinquish ownership from all other clients
 
 				' Loop through all clients
-				For Each ciClientWithSale As ClientInformation In lstClientMisc
+				For Each ciClientWithSale As ClientInformation In lstOtherClients
 					' Called outside the lock because it waits on another terminal's answer. One
 					' refusal denies the request, but terminals earlier in the list that already
 					' agreed keep their cleared sale state.
@@ -335,7 +335,7 @@ Public Class SyncServer
 	''' terminal instead of setting tender mode.
 	''' </summary>
 	Private Sub m_pssServer_PosRequestSaleOwnership(ByVal sender As Object, ByVal e As PosRequestSaleOwnershipEventArgs) Handles m_pssServer.PosRequestSaleOwnership
-		Dim lstClientMisc As New List(Of ClientInformation)
+		Dim lstOtherClients As New List(Of ClientInformation)
 
 		' Find client
 		Dim ciClient As ClientInformation
@@ -371,7 +371,7 @@ Public Class SyncServer
 						Exit For
 					End If
 
-					lstClientMisc.Add(ciClientWithSale)
+					lstOtherClients.Add(ciClientWithSale)
 				Next
 			End If
 		End SyncLock
@@ -381,7 +381,7 @@ Public Class SyncServer
 			' Step 2: attempt to relinquish ownership from all other clients
 
 			' Loop through all clients
-			For Each ciClientWithSale As ClientInformation In lstClientMisc
+			For Each ciClientWithSale As ClientInformation In lstOtherClients
 				' Called outside the lock because it waits on another terminal. A refusal denies
 				' the request, and earlier terminals that already unloaded stay cleared.
 				If Not m_pssServer.RequestUnloadSale(ciClientWithSale.ClientID, e.SaleID) Then
@@ -478,7 +478,7 @@ Public Class SyncServer
 	''' operator's saved sale is handed to this terminal.
 	''' </summary>
 	Private Sub m_pssServer_PosRequestOperatorLogOn(ByVal sender As Object, ByVal e As PosRequestOperatorLogOnEventArgs) Handles m_pssServer.PosRequestOperatorLogOn
-		Dim lstClientMisc As New List(Of ClientInformation)
+		Dim lstOtherClients As New List(Of ClientInformation)
 
 		' Find client
 		Dim ciClient As ClientInformation
@@ -514,7 +514,7 @@ Public Class SyncServer
 						Exit For
 					End If
 
-					lstClientMisc.Add(ciClientWithOperator)
+					lstOtherClients.Add(ciClientWithOperator)
 				Next
 			End If
 		End SyncLock
@@ -524,7 +524,7 @@ Public Class SyncServer
 			' Step 2: attempt to log all other operators off
 
 			' Loop through all clients
-			For Each ciClientWithOperator As ClientInformation In lstClientMisc
+			For Each ciClientWithOperator As ClientInformation In lstOtherClients
 				' Called outside the lock because it waits on the other terminal's reply.
 				If Not m_pssServer.RequestLogOutOperator(ciClientWithOperator.ClientID, e.OperatorCode) Then
 					' RequestLogOutOperator failed - deny request

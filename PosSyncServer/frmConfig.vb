@@ -9,7 +9,7 @@ Public Class frmConfig
     ''' </summary>
     Private Sub frmConfig_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If Not PopulateForm() Then
-            If Not EditConnctionString() Then
+            If Not EditConnectionString() Then
                 Me.DialogResult = Windows.Forms.DialogResult.Cancel
                 Me.Close()
             End If
@@ -17,7 +17,7 @@ Public Class frmConfig
     End Sub
 
     Private Sub butConnectionStringEdit_Click(sender As Object, e As EventArgs) Handles butConnectionStringEdit.Click
-        EditConnctionString()
+        EditConnectionString()
     End Sub
 
     Private Sub butOk_Click(sender As Object, e As EventArgs) Handles butOk.Click
@@ -69,7 +69,7 @@ Public Class frmConfig
         End If
     End Function
 
-    Private Function EditConnctionString() As Boolean
+    Private Function EditConnectionString() As Boolean
         Using dlgSettings As New frmConnection()
             ' Kept so a failed settings save can put back the in-memory value and keep it matching
             ' the file.

@@ -78,10 +78,10 @@ Public Class ucClient
         Try
             Dim intOperatorCode As Integer
             If Integer.TryParse(Me.txtOperatorCode.Text, intOperatorCode) Then
-                Dim poorResult As PosOperatorLogOnResult = Me.m_pscClient.RequestOperatorLogOn(intOperatorCode)
-                If poorResult.Success Then
+                Dim polrResult As PosOperatorLogOnResult = Me.m_pscClient.RequestOperatorLogOn(intOperatorCode)
+                If polrResult.Success Then
                     Me.m_intOperatorCode = intOperatorCode
-                    Me.m_lngSaleID = poorResult.SaleID
+                    Me.m_lngSaleID = polrResult.SaleID
                     ' The server hands back the sale for this operator. The total starts at 0 so
                     ' that Update is enabled.
                     Me.m_decTotal = 0D

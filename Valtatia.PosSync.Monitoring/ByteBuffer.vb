@@ -118,7 +118,7 @@ Friend Class ByteBuffer
         'Create a new buffer-sized output buffer
         Dim abytOutput(intLength - 1) As Byte
 
-        'Attempt to fill our output buffer with intBytes data
+        'Attempt to fill our output buffer with intLength bytes
         SyncLock Me
 
             'Check if we have the enough data
@@ -131,7 +131,7 @@ Friend Class ByteBuffer
             'Copy the required number of bytes to the output buffer
             Array.Copy(m_abytBuffer, abytOutput, intLength)
 
-            'Move everything still in the buffer back to byte 0, from intBytes on
+            'Move everything still in the buffer back to byte 0, from intLength on
             Array.Copy(m_abytBuffer, intLength, m_abytBuffer, 0, m_intBufferLevel - intLength)
             ' Shifting the rest to index 0 keeps the oldest byte first, and Array.Copy handles the
             ' overlap. With 10 bytes held and 4 read, bytes 4 to 9 become 0 to 5 and the level is
@@ -158,7 +158,7 @@ Friend Class ByteBuffer
         'Create a new buffer-sized output buffer
         Dim abytOutput(intLength - 1) As Byte
 
-        'Attempt to fill our output buffer with intBytes data
+        'Attempt to fill our output buffer with intLength bytes
         SyncLock Me
 
             'Check if we have the enough data
@@ -219,7 +219,7 @@ Friend Class ByteBuffer
                 Throw New IndexOutOfRangeException("Not enough bytes in buffer to fulfill drain request.")
             End If
 
-            'Move everything still in the buffer back to byte 0, from intBytes on
+            'Move everything still in the buffer back to byte 0, from intLength on
             Array.Copy(m_abytBuffer, intLength, m_abytBuffer, 0, m_intBufferLevel - intLength)
             ' This is the same shift as ReadBytes, without copying the removed bytes out.
             m_intBufferLevel -= intLength

@@ -62,7 +62,7 @@ Public Class PosSyncMonitorClient
 	Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
 		Static s_intState As Integer = 0
 
-		Static s_bfBBuffer As New ByteBuffer
+		Static s_bbBuffer As New ByteBuffer
 
 		Static s_intBytesPerPacket As Integer
 
@@ -73,7 +73,7 @@ Public Class PosSyncMonitorClient
 				Throw New System.IO.EndOfStreamException()
 			End If
 
-			s_bfBBuffer.Fill(m_abytReceiveBuffer, 0, intBytesReceived)
+			s_bbBuffer.Fill(m_abytReceiveBuffer, 0, intBytesReceived)
 
 			Dim pPacket As Packet
 			Do
@@ -82,11 +82,11 @@ Public Class PosSyncMonitorClient
 				Select Case (s_intState)
 					Case 0
 						' State 0 = Reading Packet Size
-						If (s_bfBBuffer.BufferLevel < 4) Then
+						If (s_bbBuffer.BufferLevel < 4) Then
 							Exit Do
 						End If
 
-						s_intBytesPerPacket = BitConverter.ToInt32(s_bfBBuffer.ReadBytes(4), 0)
+						s_intBytesPerPacket = BitConverter.ToInt32(s_bbBuffer.ReadBytes(4), 0)
 
 						If (s_intBytesPerPacket < 0) Then
 							Throw New System.IO.InvalidDataException()
@@ -96,11 +96,11 @@ Public Class PosSyncMonitorClient
 
 					Case 1
 						' State 1 = Reading Packets
-						If (s_bfBBuffer.BufferLevel < s_intBytesPerPacket) Then
+						If (s_bbBuffer.BufferLevel < s_intBytesPerPacket) Then
 							Exit Do
 						End If
 
-						pPacket = Packet.Parse(s_bfBBuffer.ReadBytes(s_intBytesPerPacket))
+						pPacket = Packet.Parse(s_bbBuffer.ReadBytes(s_intBytesPerPacket))
 
 						s_intState = 0
 

@@ -72,9 +72,9 @@ Public Class SyncServerTests
 		Assert.Equal("Till 1", OperatorState(pscTill2, 7).TerminalName)
 
 		blnDecline = False
-		Dim poorResult As PosOperatorLogOnResult = pscTill2.RequestOperatorLogOn(7)
-		Assert.True(poorResult.Success)
-		Assert.Equal(100L, poorResult.SaleID)
+		Dim polrResult As PosOperatorLogOnResult = pscTill2.RequestOperatorLogOn(7)
+		Assert.True(polrResult.Success)
+		Assert.Equal(100L, polrResult.SaleID)
 		Assert.Equal(2, intLogOutRequests)
 		Assert.Equal("Till 2", OperatorState(pscTill1, 7).TerminalName)
 	End Sub
@@ -220,9 +220,9 @@ Public Class SyncServerTests
 
 		m_tdDatabase.Query("UPDATE [Sales] SET [fldSaleComplete] = 1 WHERE [fldSaleID] = @p0", 700L)
 
-		Dim poorResult As PosOperatorLogOnResult = Terminal("Till 2").RequestOperatorLogOn(7)
-		Assert.True(poorResult.Success)
-		Assert.Null(poorResult.SaleID)
+		Dim polrResult As PosOperatorLogOnResult = Terminal("Till 2").RequestOperatorLogOn(7)
+		Assert.True(polrResult.Success)
+		Assert.Null(polrResult.SaleID)
 		Assert.Equal(DBNull.Value, m_tdDatabase.Query("SELECT [SaleID] FROM [PosSyncOperatorState] WHERE [OperatorCode] = @p0", 7))
 	End Sub
 End Class
