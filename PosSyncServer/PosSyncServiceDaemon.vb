@@ -84,8 +84,7 @@ Public Class PosSyncServiceDaemon
 		End SyncLock
 
 		Try
-			Dim blnStarted As Boolean = TryStart()
-			If blnStarted Then
+			If TryStart() Then
 				SyncLock m_objSyncRoot
 					' StopService may already have cleared the timer, hence the null check.
 					If m_tStartupTimer IsNot Nothing Then
@@ -157,8 +156,7 @@ Public Class PosSyncServiceDaemon
 			' Five-second connect and command timeouts keep one probe well inside the
 			' 10-second retry interval.
 			scsb.ConnectTimeout = 5
-			Dim strConn As String = scsb.ConnectionString
-			Using scConnection As New SqlConnection(strConn)
+			Using scConnection As New SqlConnection(scsb.ConnectionString)
 				scConnection.Open()
 				Using scCommand As New SqlCommand("SELECT 1;", scConnection)
 					scCommand.CommandTimeout = 5

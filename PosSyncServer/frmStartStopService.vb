@@ -36,7 +36,7 @@ Public Class frmStartStopService
         ' Option Strict is off in this file, so the Object argument is compared to True by late
         ' binding.
         If e.Argument = True Then
-            Using cntService As New ServiceController() With {.ServiceName = "PosSyncServer"}
+            Using cntService As New ServiceController() With {.ServiceName = ServiceManager.SERVICE_NAME}
                 ' Only an exact Stopped or Running state is acted on; a pending state finishes at
                 ' once and is reported as success.
                 If cntService.Status = ServiceControllerStatus.Stopped Then
@@ -47,7 +47,7 @@ Public Class frmStartStopService
                 End If
             End Using
         Else
-            Using cntService As New ServiceController() With {.ServiceName = "PosSyncServer"}
+            Using cntService As New ServiceController() With {.ServiceName = ServiceManager.SERVICE_NAME}
                 If cntService.Status = ServiceControllerStatus.Running Then
                     cntService.Stop()
                     cntService.WaitForStatus(ServiceControllerStatus.Stopped)

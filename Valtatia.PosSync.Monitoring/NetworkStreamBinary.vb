@@ -146,8 +146,8 @@ Public Class NetworkStreamBinary
     Public Function ReadString() As String
         ' The two-byte unsigned prefix counts UTF-8 bytes, not characters, so a string holds at
         ' most 65535 bytes.
-        Dim uintLength As UInt32 = BitConverter.ToUInt16(ReadBytes(2), 0)
-        Dim abytData() As Byte = ReadBytes(CInt(uintLength))
+        Dim intLength As Int32 = BitConverter.ToUInt16(ReadBytes(2), 0)
+        Dim abytData() As Byte = ReadBytes(intLength)
         Return Encoding.UTF8.GetString(abytData)
     End Function
 

@@ -125,12 +125,9 @@ Public Class PosSyncMonitorServer
     End Sub
 
     Private Sub Broadcast(pPacket As Packet)
-        Dim abytData As Byte() = pPacket.Compile()
-        ClientConnection.Send(abytData)
+        ClientConnection.Send(pPacket.Compile())
     End Sub
 #Region "IDisposable Support"
-
-    Private disposedValue As Boolean
 
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
